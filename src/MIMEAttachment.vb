@@ -71,7 +71,7 @@ Public Class MIMEAttachment
             End If
 
             For pos As Integer = 0 To chars.Length - 1
-                If pos = chars.Length - 1 Then
+                If pos = chars.Length - 1 And State = 0 Then
                     'the last character must be a line break, or the character must be converted to hex
                     If chars(pos) = "="c Then
                         'if previous line ends with "=", then ignor this character
@@ -97,6 +97,7 @@ Public Class MIMEAttachment
                     If StateString = Hex(H).PadLeft(2, "0"c) Then
                         mData.Add(H)
                     End If
+                    If pos = chars.Length - 1 Then mData.Add(B13) : mData.Add(B10)
                 Else
                     If chars(pos) = "="c Then
                         State = 1

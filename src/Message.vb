@@ -272,7 +272,7 @@ Public Class Message
 
     Private Function IsMIME() As Boolean
         Dim versionHeader As Header = GetHeader("MIME-Version")
-        If (versionHeader IsNot Nothing) AndAlso (String.Compare(versionHeader.WithoutComment(), "1.0") = 0) Then
+        If (versionHeader IsNot Nothing) AndAlso (String.Compare(versionHeader.WithoutComment().Trim(), "1.0") = 0) Then
             Return True
         End If
 
@@ -376,7 +376,7 @@ Public Class Message
             'this is not a Multi-Part MIME message node, so grab its data and put it in the Me property
             Try
                 Dim contentType As Header = msg.GetHeader("Content-type")
-                If contentType.Data = "text/html" Then
+                If contentType IsNot Nothing AndAlso contentType.Data = "text/html" Then
                     m_HTMLBody = msg.Body.Data.ToString()
                 Else
                     m_PlainBody = msg.Body.Data.ToString()

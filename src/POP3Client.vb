@@ -84,7 +84,7 @@ Public Class POP3Client
 
     Public ReadOnly Property MessageCount() As Integer
         Get
-            Return 5
+            Return Me.m_MessageCount
         End Get
     End Property
     ' Add serial number
@@ -240,7 +240,7 @@ Public Class POP3Client
     End Sub
 
     Public Function Top(ByVal messageNumber As Integer) As String
-        Return RemoveStatusLine(Exec("TOP " & messageNumber, True) & vbCrLf)
+        Return RemoveStatusLine(Exec("TOP " & messageNumber & " 0", True) & vbCrLf)
     End Function
 
     Public Function Uidl(Optional ByVal messageNumber As Integer = 0) As String
