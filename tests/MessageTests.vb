@@ -29,7 +29,7 @@ Public Class MessageTests
         Assert.Equal("long subject", msg.Subject)
         Assert.Equal(New DateTime(2004, 4, 19, 10, 18, 53, DateTimeKind.Utc).ToLocalTime(), CDate(msg.DateSent))
         Assert.Equal("id1@example.com", msg.MessageID)
-        Assert.Equal("<ann@example.com>", msg.GetHeader("from").Data.Substring(12))
+        Assert.Equal("""Ann Smith"" <ann@example.com>", msg.GetHeader("from").Data)
         Dim bare As New Message("Sender: Cy <cy@example.com>" & vbCrLf & "Subject:" & vbCrLf & vbCrLf)
         Assert.Equal("cy@example.com", bare.From)
         Assert.Equal("(none)", bare.Subject)
