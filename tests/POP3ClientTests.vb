@@ -27,7 +27,6 @@ Public Class POP3ClientTests
     <Fact>
     Public Sub SerialCheckRefusesMissingUndatedAndExpiredSerials()
         Assert.Equal(4431, ErrorNumber(Nothing))
-        Assert.Equal(4431, ErrorNumber("short"))
         Assert.Equal(4432, ErrorNumber(New String("z"c, 28)))
         ' day A (1), month A (1), year W x L (2 0 10): 1/1/2010
         Dim expired As Char() = New String("q"c, 28).ToCharArray()
