@@ -119,6 +119,7 @@ Public Class MIMEAttachment
             Case "quoted-printable" : m_DecodedData = ConvertFromQuotedPrintable(m_Data)
             Case "8bit" : m_DecodedData = System.Text.Encoding.UTF8.GetBytes(m_Data)
             Case "binary" : m_DecodedData = System.Text.Encoding.UTF8.GetBytes(m_Data)
+            Case Else : m_DecodedData = System.Text.Encoding.UTF8.GetBytes(m_Data)
         End Select
     End Sub
 
@@ -131,8 +132,8 @@ Public Class MIMEAttachment
     End Function
 
     Public Sub SaveAs(ByVal filename As String)
-        Dim stream As System.IO.FileStream = System.IO.File.OpenWrite(filename)
-        stream.Write(Me.DecodedData, 0, Me.DecodedData.Length)
-        stream.Close()
+        Using stream As System.IO.FileStream = System.IO.File.Create(filename)
+            stream.Write(Me.DecodedData, 0, Me.DecodedData.Length)
+        End Using
     End Sub
 End Class

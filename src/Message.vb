@@ -80,7 +80,7 @@ Public Class Message
     Public ReadOnly Property SentTo() As String
         'returns the email recipient of the message
         Get
-            m_To = GetHeader("To").Data
+            m_To = GetHeader("To")?.Data
             m_To = Replace(m_To, "<", "")
             m_To = Replace(m_To, ">", "")
             Return m_To
@@ -154,7 +154,7 @@ Public Class Message
                 m_ID = Replace(m_ID, "<", "")
                 m_ID = Replace(m_ID, ">", "")
             Catch
-                m_ID = m_Date
+                m_ID = DateSent
             End Try
             Return m_ID
         End Get
@@ -222,8 +222,8 @@ Public Class Message
         ContentType = GetHeader("Content-type")
         ContentTransferEncoding = GetHeader("Content-Transfer-Encoding")
 
-        If ContentType Is Nothing Then ContentType = New Header("Content-Type", "text/plain")
-        If ContentType.Data.StartsWith("multipart") Then
+        If ContentType Is Nothing Then ContentType = New Header("Content-Type", "text/plain") : Headers.Add(ContentType)
+        If ContentType.Data.ToLower().StartsWith("multipart") Then
             'this is a multipart MIME message
             m_MultipartMIME = True
 
@@ -244,7 +244,7 @@ Public Class Message
             'handles type:    Boundary=bounds--1234
 
             'Split the body by the boundaries
-            Dim values() As String = Regex.Split(Me.Body.Data.ToString(), "--" & boundary)
+            Dim values() As String = Regex.Split(Me.Body.Data.ToString(), "--" & Regex.Escape(boundary))
 
             If values.Length = 1 Then
                 'for emails with no real content, but  
@@ -287,9 +287,9 @@ Public Class Message
         Dim bDataMode As Boolean = False
         Dim currentHdr As Header = Nothing
         Dim str As StreamReader
-        Dim oStream As New IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes(MessageData.ToCharArray()))
+        Dim oStream As New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(MessageData.ToCharArray()))
 
-        str = New StreamReader(oStream, System.Text.Encoding.ASCII, True, m_MaxBufferSize)
+        str = New StreamReader(oStream, System.Text.Encoding.UTF8, True, m_MaxBufferSize)
 
         Dim line As String = str.ReadLine()
         Do While (Not (line) Is Nothing)
@@ -376,7 +376,7 @@ Public Class Message
             'this is not a Multi-Part MIME message node, so grab its data and put it in the Me property
             Try
                 Dim contentType As Header = msg.GetHeader("Content-type")
-                If contentType IsNot Nothing AndAlso contentType.Data = "text/html" Then
+                If contentType IsNot Nothing AndAlso contentType.Data.StartsWith("text/html") Then
                     m_HTMLBody = msg.Body.Data.ToString()
                 Else
                     m_PlainBody = msg.Body.Data.ToString()
@@ -447,6 +447,8 @@ Public Class Message
             Case "PST"
                 offhours = -8
                 tzoffset = TimeSpan.FromHours(offhours)
+            Case "A" To "Z"
+                tzoffset = TimeSpan.Zero
             Case Else
                 If tzhhmm.StartsWith("+") Then
                     zone = tzhhmm.Substring(1, 2) & ":" & tzhhmm.Substring(3, 2)
@@ -459,7 +461,7 @@ Public Class Message
         Dim tz2 As TimeZone
         tz2 = TimeZone.CurrentTimeZone
         Dim dt As DateTime
-        dt = DateTime.Parse(m.Result("$1, $2 $3 $4 $5:$6:$7"))
+        dt = DateTime.Parse(m.Result("$2 $3 $4 $5:$6:$7"), Globalization.CultureInfo.InvariantCulture)
         Dim dt2 As DateTime
         dt2 = tz2.ToLocalTime((dt.Subtract(tzoffset)))
         Return dt2

@@ -30,9 +30,11 @@ Public Class MessageTests
         Assert.Equal(New DateTime(2004, 4, 19, 10, 18, 53, DateTimeKind.Utc).ToLocalTime(), CDate(msg.DateSent))
         Assert.Equal("id1@example.com", msg.MessageID)
         Assert.Equal("""Ann Smith"" <ann@example.com>", msg.GetHeader("from").Data)
-        Dim bare As New Message("Sender: Cy <cy@example.com>" & vbCrLf & "Subject:" & vbCrLf & vbCrLf)
+        Dim bare As New Message("Sender: Cy <cy@example.com>" & vbCrLf & "Subject:" & vbCrLf & "Date: Sun, 19 Apr 2004 06:18:53 -0400" & vbCrLf & vbCrLf)
         Assert.Equal("cy@example.com", bare.From)
         Assert.Equal("(none)", bare.Subject)
+        Assert.Null(bare.SentTo)
+        Assert.Equal(msg.DateSent, bare.DateSent)
     End Sub
 
     <Fact>
@@ -55,6 +57,7 @@ Public Class MessageTests
         Assert.Equal("data.bin", attachment.Name)
         Assert.Equal(New Byte() {0, 1, 2, 255}, attachment.DecodedData)
         Dim saved As String = Path.GetTempFileName()
+        File.WriteAllText(saved, "an older, longer file")
         attachment.SaveAs(saved)
         Assert.Equal(attachment.DecodedData, File.ReadAllBytes(saved))
         File.Delete(saved)
