@@ -286,24 +286,24 @@ Public Class Message
         End If
         Dim bDataMode As Boolean = False
         Dim currentHdr As Header = Nothing
-        Dim str As StreamReader
-        Dim oStream As New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(MessageData.ToCharArray()))
+        Dim reader As StreamReader
+        Dim oStream As New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(MessageData))
 
-        str = New StreamReader(oStream, System.Text.Encoding.UTF8, True, m_MaxBufferSize)
+        reader = New StreamReader(oStream, System.Text.Encoding.UTF8, True, m_MaxBufferSize)
 
-        Dim line As String = str.ReadLine()
-        Do While (Not (line) Is Nothing)
+        Dim line As String = reader.ReadLine()
+        Do While line IsNot Nothing
             If bDataMode = False Then
                 If line.Length = 0 Then
                     bDataMode = True
-                ElseIf ((Not (currentHdr) Is Nothing) AndAlso ((line.StartsWith(" ")) Or (line.StartsWith("" & Chr(9))))) Then
-                    'this is a folder thing, to wrap long header fields
-                    currentHdr.Data = (currentHdr.Data & (" " & line.TrimStart))
+                ElseIf currentHdr IsNot Nothing AndAlso (line.StartsWith(" ") Or line.StartsWith(vbTab)) Then
+                    'this is a folded line, to wrap long header fields
+                    currentHdr.Data = currentHdr.Data & " " & line.TrimStart
                 Else
-                    Dim HdrFld As Object = (line.IndexOf(":"c))
-                    If CInt(HdrFld) >= 0 Then
-                        Dim HdrFieldName As String = (line.Substring(0, CInt(HdrFld)))
-                        Dim HdrFieldData As String = (line.Substring(CInt(HdrFld + 1)).TrimStart)
+                    Dim colon As Integer = line.IndexOf(":"c)
+                    If colon >= 0 Then
+                        Dim HdrFieldName As String = line.Substring(0, colon)
+                        Dim HdrFieldData As String = line.Substring(colon + 1).TrimStart
                         currentHdr = New Header(HdrFieldName, HdrFieldData)
                         Me.Headers.Add(currentHdr)
                     End If
@@ -311,7 +311,7 @@ Public Class Message
             Else
                 Me.Body.Data.Append(line & vbCrLf)
             End If
-            line = str.ReadLine
+            line = reader.ReadLine
         Loop
 
         'process the MIME if this is a Multi-Part MIME message
