@@ -325,15 +325,9 @@ Public Class Message
             'this is a Multi-Part MIME message
             If msg.IsMultipartMIME Then
                 'if this is a Multi-Part MIME message node, then process its children
-                Dim c As Header = msg.GetHeader("Content-type")
-                If Not (c Is Nothing) Then
-                    Dim contentType As String = c.Data
-                End If
-                Dim i As Integer = 1
                 For Each m As Message In msg.Children
                     If Not IsNothing(m) Then
                         CheckAttachments(m)
-                        i = i + 1
                     End If
                 Next
             Else
@@ -341,7 +335,7 @@ Public Class Message
                     If (msg.MIMEAttachment.ContentTransferEncoding.StartsWith("quoted-printable") And msg.GetHeader("Content-type").Attributes.ContainsKey("name")) Then
                         'If this name part is found, then this is an attachment
                         m_Attachments = True
-                        Dim attachName As Object = msg.GetHeader("Content-type").Attributes.Item("name")
+                        Dim attachName As String = msg.GetHeader("Content-type").Attributes.Item("name")
                         m_AttachList.Add(msg.MIMEAttachment)
                         msg.MIMEAttachment.Name = attachName
                     ElseIf (msg.MIMEAttachment.ContentTransferEncoding.StartsWith("quoted-printable") And (Not msg.GetHeader("Content-type").Attributes.ContainsKey("name"))) Then
@@ -363,7 +357,7 @@ Public Class Message
                             'again...if the Name attrib is found, then this is an attachment
                             If (msg.GetHeader("Content-type").Attributes.ContainsKey("name")) Then
                                 m_Attachments = True
-                                Dim attachName As Object = msg.GetHeader("Content-type").Attributes.Item("name")
+                                Dim attachName As String = msg.GetHeader("Content-type").Attributes.Item("name")
                                 m_AttachList.Add(msg.MIMEAttachment)
                                 msg.MIMEAttachment.Name = attachName
                             End If
