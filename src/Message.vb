@@ -398,9 +398,6 @@ Public Class Message
         Dim headerDate As Header = GetHeader("Date")
         If headerDate Is Nothing Then Return DateTime.Now
 
-        Dim zone As String
-        Dim offhours As Integer
-
         Dim m As Match = Regex.Match(headerDate.Data, "^(Fri|Sat|Sun|Mon|Tue|Wed|Thu),\s(\d\d|\d)\s(Jan" & "|Feb|Mar|Apr|May|Jun|Jul|Aug|Sep|Oct|Nov|Dec)\s(\d\d|\d\d\d\d)\s(\d|\d" & "\d):(\d|\d\d):(\d|\d\d)\s([\+|-]\d\d\d\d|UT|GMT|EST|EDT|CST|CDT|MST|MDT|PST|PDT|[A-Z]).*$")
 
         If Not m.Success Then
@@ -408,57 +405,36 @@ Public Class Message
             Return Nothing
         End If
 
-        Dim day As String = m.Result("$1")
-        Dim dayofmonth As String = m.Result("$2")
-        Dim month As String = m.Result("$3")
-        Dim year As String = m.Result("$4")
-        Dim hour As String = m.Result("$5")
-        Dim minute As String = m.Result("$6")
-        Dim second As String = m.Result("$7")
         Dim tzhhmm As String = m.Result("$8")
 
         Dim tzoffset As TimeSpan
         If tzhhmm.Length = 0 Then tzoffset = TimeSpan.Zero
 
-        offhours = 0
-
         Select Case tzhhmm
             Case "UT", "GMT"
-                offhours = 0
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.Zero
             Case "EDT"
-                offhours = -4
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.FromHours(-4)
             Case "EST", "CDT"
-                offhours = -5
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.FromHours(-5)
             Case "CST", "MDT"
-                offhours = -6
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.FromHours(-6)
             Case "MST", "PDT"
-                offhours = -7
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.FromHours(-7)
             Case "PST"
-                offhours = -8
-                tzoffset = TimeSpan.FromHours(offhours)
+                tzoffset = TimeSpan.FromHours(-8)
             Case "A" To "Z"
                 tzoffset = TimeSpan.Zero
             Case Else
                 If tzhhmm.StartsWith("+") Then
-                    zone = tzhhmm.Substring(1, 2) & ":" & tzhhmm.Substring(3, 2)
-                    tzoffset = TimeSpan.Parse(zone)
+                    tzoffset = TimeSpan.Parse(tzhhmm.Substring(1, 2) & ":" & tzhhmm.Substring(3, 2))
                 Else
                     tzoffset = TimeSpan.Parse(tzhhmm.Insert(tzhhmm.Length - 2, ":"))
                 End If
         End Select
 
-        Dim tz2 As TimeZone
-        tz2 = TimeZone.CurrentTimeZone
-        Dim dt As DateTime
-        dt = DateTime.Parse(m.Result("$2 $3 $4 $5:$6:$7"), Globalization.CultureInfo.InvariantCulture)
-        Dim dt2 As DateTime
-        dt2 = tz2.ToLocalTime((dt.Subtract(tzoffset)))
-        Return dt2
+        Dim dt As DateTime = DateTime.Parse(m.Result("$2 $3 $4 $5:$6:$7"), Globalization.CultureInfo.InvariantCulture)
+        Return TimeZone.CurrentTimeZone.ToLocalTime(dt.Subtract(tzoffset))
 
     End Function
 
