@@ -57,8 +57,8 @@ Public Class MIMEAttachment
         'convert quoted-printable data into binary data and return result
         Dim values() As String = Regex.Split(dat, vbCrLf)
         Dim mData As New ArrayList()
-        Dim B13 As Byte = 13
-        Dim B10 As Byte = 10
+        Dim CR As Byte = 13
+        Dim LF As Byte = 10
         Dim State As Integer = 0
         Dim StateString As String = ""
 
@@ -66,8 +66,8 @@ Public Class MIMEAttachment
             Dim chars() As Char = sLine.ToCharArray()
             If sLine.Length = 0 Then
                 'string consists of only CR+LF..this is a blank line
-                mData.Add(B13)
-                mData.Add(B10)
+                mData.Add(CR)
+                mData.Add(LF)
             End If
 
             For pos As Integer = 0 To chars.Length - 1
@@ -78,8 +78,8 @@ Public Class MIMEAttachment
                     Else
                         'not endong with "=" then process normally                        
                         mData.Add(Convert.ToByte(chars(pos)))
-                        mData.Add(B13)  'add CR
-                        mData.Add(B10)  'add LF
+                        mData.Add(CR)
+                        mData.Add(LF)
                     End If
 
                 ElseIf State = 1 Then
@@ -97,7 +97,7 @@ Public Class MIMEAttachment
                     If StateString = Hex(H).PadLeft(2, "0"c) Then
                         mData.Add(H)
                     End If
-                    If pos = chars.Length - 1 Then mData.Add(B13) : mData.Add(B10)
+                    If pos = chars.Length - 1 Then mData.Add(CR) : mData.Add(LF)
                 Else
                     If chars(pos) = "="c Then
                         State = 1
@@ -108,13 +108,12 @@ Public Class MIMEAttachment
                 End If
             Next
         Next
-        Dim data() As Byte = mData.ToArray(GetType(Byte))
-        Return data
+        Return mData.ToArray(GetType(Byte))
     End Function
 
     Private Sub DecodeData()
         Select Case ContentTransferEncoding
-            Case "7bit" : Dim ASCII As New System.Text.ASCIIEncoding() : m_DecodedData = ASCII.GetBytes(m_Data)
+            Case "7bit" : m_DecodedData = System.Text.Encoding.ASCII.GetBytes(m_Data)
             Case "base64" : m_DecodedData = Convert.FromBase64String(m_Data)
             Case "quoted-printable" : m_DecodedData = ConvertFromQuotedPrintable(m_Data)
             Case "8bit" : m_DecodedData = System.Text.Encoding.UTF8.GetBytes(m_Data)
