@@ -154,7 +154,7 @@ Public Class POP3Client
         cmd = cmd & vbCrLf
         Dim sb As New StringBuilder
         Dim dat As String
-        Dim bytes() As Byte = Encoding.ASCII.GetBytes(cmd.ToCharArray())
+        Dim bytes() As Byte = Encoding.ASCII.GetBytes(cmd)
         Dim firstLine As Boolean = True
 
         Try
