@@ -1,6 +1,3 @@
-Imports System.Text.Encoding
-Imports ReadyPOP3.Message
-
 Public Enum POP3ServerState As Integer
     Authorization
     Transaction
